@@ -1,0 +1,4 @@
+Imports System.Management
+Public Class Addyubikey
+
+End Class
