@@ -205,7 +205,7 @@ Public Class EnrolViewAuth
         ' may include cookie
         ' will end up with next step in prompting for userid/password/ passcode, or failing at this point, depending on soft token server config.
         SoftTokenCommon.Log("EVA: ThreadStart: HTTP GET /secenrol ...")
-        response = HTTP.HTTPGet(url, True)
+        response = Global.SoftTokenTray.HTTP.HTTPGet(url, True)
       End If
       ' Response should end up containing theftcode or error or ""
     End If

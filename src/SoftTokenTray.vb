@@ -195,7 +195,7 @@ _done:
     ''' </summary>
     Private bClickConsumed As Boolean = False  ' Prevents double click
 
-    Public Sub IconClick(sender As Object, m As MouseEventArgs) Handles Tray.Click
+    Public Sub IconClick(sender As Object, m As MouseEventArgs) Handles Tray.MouseClick
         SoftTokenCommon.Log("App: IconClick")
 
         ' Reset on every click so the flag reflects only the most recent click.
@@ -206,7 +206,7 @@ _done:
         End If
     End Sub
 
-    Private Sub IconDoubleClick(ByVal sender As Object, m As MouseEventArgs) Handles Tray.DoubleClick
+    Private Sub IconDoubleClick(ByVal sender As Object, m As MouseEventArgs) Handles Tray.MouseDoubleClick
         SoftTokenCommon.Log("App: IconDoubleClick")
 
         If Not bClickConsumed Then
@@ -248,7 +248,7 @@ _done:
             SoftTokenCommon.Log("App: OPEN: Mouse button event: clicks=" & m.Clicks.ToString)
 
             'As this is a mouse event, only open if you clicked the left button 
-            If m.Button <> MouseButtons.Left Then
+            If m.Button <> System.Windows.Forms.MouseButtons.Left Then
                 Return
             End If
         End If
@@ -755,7 +755,7 @@ _done:
             SecEnrolClient.IgnoreSoftTokenURL = True
             Dim sReturnCode As String = SecEnrolClient.ProcessEnrolResponse(returncode, AddressOf SecEnrolClient.ParseLineAuthPostResponse)
             If sReturnCode Is Nothing Then
-                If SecEnrolClient.RESULT = SecEnrolClient.ErrorCode.ERR_OK Then
+                If SecEnrolClient.RESULT = SecEnrolClient.AuthResult.authAccept Then
                     ' The info view opens only when the server asks for a PIN, a number or
                     ' enrolment. Otherwise the current window stays as it is.
                     If SecEnrolClient.bUSERCREATEPIN Or SecEnrolClient.bGETMBNUMBER Or SecEnrolClient.bENROL Then

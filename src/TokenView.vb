@@ -7,7 +7,7 @@ Public Class TokenView
         Protected Overrides Sub OnPaint(ByVal pea As PaintEventArgs)
             pea.Graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias
             Dim gp As GraphicsPath = RoundedRects.Top(ControlRectOrigin(Me), 8)
-            Dim tvdlgb As New LinearGradientBrush(ControlRectOrigin(Me), Color.FromArgb(255, 204, 204, 255), Color.FromArgb(255, 56, 137, 228), 90.0)
+            Dim tvdlgb As New LinearGradientBrush(ControlRectOrigin(Me), Color.FromArgb(255, 204, 204, 255), Color.FromArgb(255, 56, 137, 228), 90.0F)
             ' The rounded background is filled before the base paint, so the text is drawn over
             ' it.
             DrawFilledPath(pea.Graphics, gp, tvdlgb)
