@@ -112,6 +112,8 @@ Public Class ConfigView
                     ' token may have changed but descriptions are the same.
                 Else
                     tmf.UpdateDesc(desc)
+                    ' WriteToken keeps the stored first field and adds the new name after "|".
+                    tmf.desc = tmf.CurrentDesc()
                     SoftTokenTray.Env.WriteTokenSecure(i, tmf)
                 End If
             End If

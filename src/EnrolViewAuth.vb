@@ -229,7 +229,7 @@ Public Class EnrolViewAuth
           SoftTokenCommon.Log("EVA: ThreadFinished: Unexpected")
         End If
         err = Nothing
-        Ini.EnrolURL = url.Replace("http://", "https://")
+        Ini.EnrolURL = Ini.EnrolURL.ToLower().Replace("http://", "https://")
         SoftTokenCommon.Log("EVA: ThreadFinished: URL updated to: " + Ini.EnrolURL)
         ' NEW: instead of prompting the user to resubmit, just resubmit automatically
         SoftTokenCommon.Log("EVA: ThreadFinished: Trying again...")

@@ -509,7 +509,7 @@ _done:
                 SoftTokenCommon.Log("App: LostFocus:  Close button clicked")
 
                 ' The close button always closes, and it resets enrolment state and the HTTP
-                ' session. Losing focus closes only when Ini.bLostFocusClose is set; otherwise the
+                ' session. Losing focus closes only when Ini.bCloseWhenFocusLost is set; otherwise the
                 ' window is put back on top.
                 SecEnrolClient.DefaultValues()
 
@@ -519,7 +519,7 @@ _done:
 
             Else
                 SoftTokenCommon.Log("App: LostFocus:  Form lost focus")
-                bClose = Ini.bLostFocusClose
+                bClose = Ini.bCloseWhenFocusLost
             End If
 
             If bClose Then
