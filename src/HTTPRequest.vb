@@ -12,11 +12,8 @@ Partial Public Class HTTP
             End If
             Dim wc As System.Net.WebClient = client
             Dim debug As String = ""
-            Dim proxyresult As String = LorviLin.Proxy.SetWebClientProxy(wc, Ini.Proxy, url, Ini.proxycredentials, debug)
+            LorviLin.Proxy.SetWebClientProxy(wc, Ini.Proxy, url, Ini.proxycredentials, debug)
             SoftTokenCommon.Log("HTTP: Request: " & debug)
-            If proxyresult <> "OK" Then
-                Return "RESULT:" & proxyresult & vbCrLf
-            End If
             If post Is Nothing Then
                 Return client.DownloadString(url)
             End If
