@@ -115,7 +115,11 @@ Module Helpers
     ''' A left click as the mouse makes it.
     ''' </summary>
     Sub Click(c As Control)
-        GetType(Control).GetMethod("OnMouseClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, {New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0)})
+        Raise(c, "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
+    End Sub
+
+    Sub Raise(c As Control, method As String, e As EventArgs)
+        c.GetType().GetMethod(method, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, {e})
         Pump()
     End Sub
 
@@ -195,6 +199,7 @@ Module Helpers
             l.Start()
             Port = CType(l.LocalEndpoint, IPEndPoint).Port
             l.Stop()
+            Directory.CreateDirectory(SettingsDir)
             Dim usersfile As String = Path.Combine(SettingsDir, "users.txt")
             File.WriteAllText(usersfile, users)
             Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EnrolServer.exe")
