@@ -47,12 +47,18 @@ Public Class ProgramTests
              End Sub)
     End Sub
 
+    ''' <summary>
+    ''' Add with only manual entry allowed opens the manual entry view.
+    ''' </summary>
+    Shared Function OpenManualEntry() As ManualView
+        StartTray("AllowSecEnrol=False").AddClicked(0, 0, False)
+        Return DirectCast(View(), ManualView)
+    End Function
+
     <Fact>
     Sub ManualEntryOfA16CharacterKeyStoresIt()
         OnUi(Sub()
-                 Dim tray As App = StartTray("AllowSecEnrol=False")
-                 tray.AddClicked(0, 0, False)
-                 Dim mv As ManualView = DirectCast(View(), ManualView)
+                 Dim mv As ManualView = OpenManualEntry()
                  mv.mvdesc.Text = "alice"
                  mv.mvseed.Text = KEY
                  Click(mv.mvok)
@@ -65,9 +71,7 @@ Public Class ProgramTests
     <Fact>
     Sub ManualEntryOfA13CharacterKeyShowsTheResponse()
         OnUi(Sub()
-                 Dim tray As App = StartTray("AllowSecEnrol=False")
-                 tray.AddClicked(0, 0, False)
-                 Dim mv As ManualView = DirectCast(View(), ManualView)
+                 Dim mv As ManualView = OpenManualEntry()
                  mv.mvdesc.Text = "bob"
                  mv.mvseed.Text = "GEZDGNBVGY3TQ"
                  Click(mv.mvok)
@@ -82,9 +86,7 @@ Public Class ProgramTests
     <Fact>
     Sub ManualEntryKeepsFocusOnAnEmptyFieldOrABadKey()
         OnUi(Sub()
-                 Dim tray As App = StartTray("AllowSecEnrol=False")
-                 tray.AddClicked(0, 0, False)
-                 Dim mv As ManualView = DirectCast(View(), ManualView)
+                 Dim mv As ManualView = OpenManualEntry()
                  Click(mv.mvok)
                  Assert.Same(mv.mvdesc, mv.ActiveControl)
                  mv.mvdesc.Text = "alice"
