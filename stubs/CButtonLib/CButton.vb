@@ -34,11 +34,6 @@ Public Class CButton
         If e.Button = MouseButtons.Left Then RaiseEvent Click(Me, e)
     End Sub
 
-    Protected Overrides Sub OnTextChanged(e As EventArgs)
-        MyBase.OnTextChanged(e)
-        Invalidate()
-    End Sub
-
     Protected Overrides Sub OnPaint(e As PaintEventArgs)
         Dim g As Graphics = e.Graphics
         g.SmoothingMode = SmoothingMode.AntiAlias
