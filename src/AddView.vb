@@ -52,8 +52,9 @@ Public Partial Class AddView
 			'Esc Pressed
 			SoftTokenCommon.Log("AV: ProcessCmdKey: Escape pressed")
 			av_cancelclicked(Nothing, Nothing)
+			Return True
 		Else
-			MyBase.ProcessCmdKey(msg, keydata)
+			Return MyBase.ProcessCmdKey(msg, keydata)
 		End If
 	End Function
 End Class

@@ -170,8 +170,9 @@ Public Class ConfigView
             Log("CV: ProcessCmdKey: Escape pressed")
             Dim tmp As Form = New TokenView
             SoftTokenTray.SwitchView(tmp, Me.Left, Me.Top, False)
+            Return True
         Else
-            MyBase.ProcessCmdKey(msg, keydata)
+            Return MyBase.ProcessCmdKey(msg, keydata)
         End If
     End Function
 

@@ -129,9 +129,10 @@ Public Class EnrolViewAuth
     If (msg.WParam.ToInt32() = CInt(Keys.Escape)) Then
       SoftTokenCommon.Log("EVA: ProcessCmdKey: Escape pressed")
       EVA_cancelclicked(Nothing, Nothing)
+      Return True
     Else
       ' Call the base class
-      MyBase.ProcessCmdKey(msg, keydata)
+      Return MyBase.ProcessCmdKey(msg, keydata)
     End If
   End Function
   Private Sub EVA_cancelclicked(ByVal sender As Object, ByVal e As EventArgs) Handles evcancel.Click
@@ -168,7 +169,7 @@ Public Class EnrolViewAuth
     SoftTokenCommon.Log("EVA: activated: end")
   End Sub
 
-  Private Sub EVA_deactivated(sender As Object, e As EventArgs) Handles MyBase.Deactivate
+  Private Sub EVA_deactivated(sender As Object, e As EventArgs) Handles MyBase.FormClosed
     SoftTokenCommon.Log("EVA: deactivated: begin")
     If bw IsNot Nothing Then bw = Nothing
     SoftTokenCommon.Log("EVA: deactivated: end")
@@ -360,6 +361,7 @@ Public Class EnrolViewAuth
       SoftTokenCommon.Log("EVA: submitclicked:  error: " + err)
       ' Clearing the challenge flag sends the next layout back to the normal username form.
       SecEnrolClient.bChallenge = False
+      bPleaseWait = False
       evmessage.Text = ""
       everror.Text = app.TidyErr(err)
       evpassword.Text = ""

@@ -242,7 +242,7 @@ initdropdowns:
         '* Security Questions (ENROL)
         '
         If SecEnrolClient.bENROL = True Then
-            evgiQuestionsLabel.Text = "Please select two questions and provide answers"
+            evgiQuestionsLabel.Text = "Please select " & IIf(SecEnrolClient.QUESTIONS3 Is Nothing, "two", "three") & " questions and provide answers"
             app.PositionFullWidth(evgiQuestionsLabel, Me, verticalOffset, 50)
             verticalOffset += evgiQuestionsLabel.Height + 10
             app.PositionFullWidth(evgiQuestions1, Me, verticalOffset, 50)
@@ -312,7 +312,7 @@ initdropdowns:
             Log("EVGI: ProcessCmdKey: Escape pressed")
             '
         Else
-            MyBase.ProcessCmdKey(msg, keydata)
+            Return MyBase.ProcessCmdKey(msg, keydata)
 
         End If
 

@@ -102,7 +102,7 @@ Public Class EnrolViewGetProxyCredentials
         If (msg.WParam.ToInt32 = Keys.Escape) Then
             SoftTokenCommon.Log("EVGPC: ProcessCmdKey: Escape pressed")
         Else
-            MyBase.ProcessCmdKey(msg, keydata)
+            Return MyBase.ProcessCmdKey(msg, keydata)
         End If
     End Function
 

@@ -59,7 +59,7 @@ Public Class EnrolViewGetURL
         If msg.WParam.ToInt32 = Keys.Escape Then
             Log("EVA: ProcessCmdKey: Escape pressed")
         Else
-            MyBase.ProcessCmdKey(msg, keydata)
+            Return MyBase.ProcessCmdKey(msg, keydata)
         End If
 
     End Function

@@ -80,7 +80,7 @@ Partial Public Class HelpView
             ' The user id is added only when exactly one token exists; with none or several the
             ' page opens without it.
             If SoftTokenTray.Env.tokens = 1 Then
-                url += "?userid=" + SoftTokenTray.Env.token(0).OriginalDesc()
+                url += "?userid=" + Uri.EscapeDataString(SoftTokenTray.Env.token(0).OriginalDesc())
             End If
             SpawnBrowser(url)
         End If

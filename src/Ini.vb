@@ -284,15 +284,15 @@ Public Class Ini
                         Case "Fingerprint"
                             Fingerprint = ReadString()
                         Case "FontFaceLabel"
-                            ffLabel = ParseFontSetting()
+                            ffLabel = If(ParseFontSetting(), ffLabel)
                         Case "FontFaceTextBox"
-                            ffTextBox = ParseFontSetting()
+                            ffTextBox = If(ParseFontSetting(), ffTextBox)
                         Case "FontFaceTokenDesc"
-                            ffTokenDesc = ParseFontSetting()
+                            ffTokenDesc = If(ParseFontSetting(), ffTokenDesc)
                         Case "FontFaceTokenPasscode"
-                            ffToken = ParseFontSetting()
+                            ffToken = If(ParseFontSetting(), ffToken)
                         Case "FontFaceButton"
-                            ffButton = ParseFontSetting()
+                            ffButton = If(ParseFontSetting(), ffButton)
                         Case "StrMenuOpen"
                             StrMenuOpen = ReadString()
                         Case "StrMenuAdd"

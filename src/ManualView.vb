@@ -44,8 +44,9 @@ Public Class ManualView
             Log("MV: ProcessCmdKey: Escape pressed")
             ' Escape takes the same path as Cancel.
             mv_cancelclicked(Nothing, Nothing)
+            Return True
         Else
-            MyBase.ProcessCmdKey(msg, keydata)
+            Return MyBase.ProcessCmdKey(msg, keydata)
         End If
 
     End Function

@@ -291,10 +291,10 @@ Public Class SoftTokenCommon
                     DeleteToken(index)
                     Exit For
                 End If
-                If index = SE_NUM_TOKENS Then
-                    index = -1
-                End If
             Next
+            If index = SE_NUM_TOKENS Then
+                index = -1
+            End If
         End If
 
         If index = -1 Then
@@ -398,7 +398,7 @@ Public Class SoftTokenCommon
                 If bDummyRun Then
                     Log("Common: NewToken: dummy run, not writing")
                 Else
-                    WriteTokenSecure(newtokenindex, token)
+                    If Not WriteTokenSecure(newtokenindex, token) Then Return "ERR: Failed to store token"
                     ' newtokenindex now contains the index number it's written to...
                 End If
                 Log("================================================================")
@@ -415,7 +415,7 @@ Public Class SoftTokenCommon
                 If bDummyRun Then
                     Log("Common: NewToken: dummy run, not writing")
                 Else
-                    WriteTokenSecure(newtokenindex, token)
+                    If Not WriteTokenSecure(newtokenindex, token) Then Return "ERR: Failed to store token"
                     ' newtokenindex now contains the index number it's written to...
                 End If
                 Log("================================================================")
@@ -676,6 +676,7 @@ Public Class SoftTokenCommon
         Log("COMMON::        GetPasscode: tosign:" & BitConverter.ToString(tosign))
         Dim hmac As New System.Security.Cryptography.HMACSHA1(seed)
         Dim hmac_result() As Byte = hmac.ComputeHash(tosign)
+        hmac.Dispose()
         Dim hmac_offset As Integer = (hmac_result(hmac_result.Length - 1) And &HF)
         Dim p_int As Int32 = ((hmac_result(hmac_offset) And &H7F) << 24 Or (hmac_result(hmac_offset + 1) And &HFF) << 16 Or (hmac_result(hmac_offset + 2) And &HFF) << 8 Or (hmac_result(hmac_offset + 3) And &HFF)) And &H7FFFFFFF
         Dim p_str As String = (p_int Mod 1000000).ToString
@@ -776,9 +777,9 @@ Public Class SoftTokenCommon
 
     Public Shared Function Base32DecodeMap(ByVal encoded As Char) As Byte
         Dim value As Integer = AscW(encoded)
-        If Char.IsUpper(encoded) Then
+        If encoded >= "A"c AndAlso encoded <= "Z"c Then
             Return CByte(value - 65)
-        ElseIf Char.IsLower(encoded) Then
+        ElseIf encoded >= "a"c AndAlso encoded <= "z"c Then
             Return CByte(value - 97)
         ElseIf Char.IsDigit(encoded) Then
             Select Case encoded
@@ -786,7 +787,7 @@ Public Class SoftTokenCommon
                     Return 14
                 Case "1"c
                     Return 8
-                Case Else
+                Case "2"c To "7"c
                     Return CByte(26 + (value - 50))
             End Select
         End If

@@ -221,13 +221,13 @@ Public Class SoftTokenCommonInterfaceWindows
 				val = 0
 			End If
 
-			' Each character lands in byte lane group Mod 4, a shift of 0, 8, 16 or 24. Every
-			' seventh character, starting with the first, is ORed in and the rest are XORed. For
-			' "1A", 1 ORed gives 1, then 10 << 8 XORed gives 2561.
+			' Each character lands in byte lane group Mod 4, a shift of 0, 8, 16 or 24, and the key
+			' keeps the low 32 bits. Every seventh character, starting with the first, is ORed in
+			' and the rest are XORed. For "1A", 1 ORed gives 1, then 10 << 8 XORed gives 2561.
 			If (group Mod 7 <> 0) Then
-				key = CUInt(key Xor (val << (8 * (group Mod 4))))
+				key = CUInt((key Xor (val << (8 * (group Mod 4)))) And &HFFFFFFFFL)
 			Else
-				key = CUInt(key Or (val << (8 * (group Mod 4))))
+				key = CUInt((key Or (val << (8 * (group Mod 4)))) And &HFFFFFFFFL)
 			End If
 			group += 1
 		Next

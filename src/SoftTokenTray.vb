@@ -78,9 +78,11 @@ Public Class SoftTokenTray
                     ' file that fails to load also leaves Logo unset.
                     If Logo.Width <> 260 Then
                         SoftTokenCommon.Log("App: New(): CustomLogo: Invalid Width:" & Logo.Width.ToString & ". Should be 260.")
+                        Logo.Dispose()
                         Logo = Nothing
                     ElseIf Logo.Height <> 34 Then
                         SoftTokenCommon.Log("App: New(): CustomLogo: Invalid Height:" & Logo.Height.ToString & ". Should be 34.")
+                        Logo.Dispose()
                         Logo = Nothing
                     End If
                     SoftTokenCommon.Log("App: New(): CustomLogo: OK")
@@ -223,6 +225,7 @@ _done:
 
         If MainMenu.InvokeRequired Then
             SoftTokenCommon.Log("App: IPC_OPEN: invoke required")
+            MainMenu.Invoke(New MethodInvoker(AddressOf IPC_OPEN))
         Else
             SoftTokenCommon.Log("App: IPC_OPEN: invoke not required")
             OPEN(Me, New EventArgs)
@@ -374,7 +377,7 @@ _done:
             f.Icon = My.Resources.Icon1
             ' A token view paints itself; every other view gets the shared background. Each view
             ' is a new instance, so it gets one handler.
-            If tv Is Nothing Then
+            If Not TypeOf f Is TokenView Then
                 AddHandler currentform.Paint, AddressOf SharedPaint
             End If
 
@@ -730,7 +733,7 @@ _done:
 
         SecEnrolClient.MakeGetInfoResponsePOST()
         returncode = HTTP.HTTPPost(url, SecEnrolClient.post, False)
-        SoftTokenCommon.Log("App: EnrolSubmit: Server returned:" & returncode.Substring(0, returncode.IndexOf(vbCrLf)))
+        SoftTokenCommon.Log("App: EnrolSubmit: Server returned:" & returncode.Split({vbCrLf}, StringSplitOptions.None)(0))
 
         If returncode.StartsWith("RESULT:OK,COMPLETE") Then
             SoftTokenCommon.Log("App: EnrolSubmit: SUCCESS!")

@@ -11,6 +11,8 @@ Public Class TokenView
             ' The rounded background is filled before the base paint, so the text is drawn over
             ' it.
             DrawFilledPath(pea.Graphics, gp, tvdlgb)
+            gp.Dispose()
+            tvdlgb.Dispose()
             MyBase.OnPaint(pea)
         End Sub
     End Class
@@ -22,6 +24,8 @@ Public Class TokenView
             Dim gp As GraphicsPath = RoundedRects.Bottom(ControlRectOrigin(Me), 8)
             Dim tvpbrush As New SolidBrush(Color.White)
             DrawFilledPath(pea.Graphics, gp, tvpbrush)
+            gp.Dispose()
+            tvpbrush.Dispose()
             MyBase.OnPaint(pea)
         End Sub
     End Class
@@ -322,8 +326,9 @@ Public Class TokenView
         If (msg.WParam.ToInt32 = CInt(Keys.Escape)) Then
             Log("TV: ProcessCmdKey: Escape pressed")
             SharedClose(Nothing, Nothing)
+            Return True
         Else
-            MyBase.ProcessCmdKey(msg, keydata)
+            Return MyBase.ProcessCmdKey(msg, keydata)
         End If
     End Function
 End Class

@@ -5,7 +5,7 @@ Public Class WebClientEx
 
     Protected Overrides Function GetWebRequest(address As System.Uri) As System.Net.WebRequest
         Dim req As System.Net.WebRequest = MyBase.GetWebRequest(address)
-        Dim httpReq As System.Net.HttpWebRequest = DirectCast(req, System.Net.HttpWebRequest)
+        Dim httpReq As System.Net.HttpWebRequest = TryCast(req, System.Net.HttpWebRequest)
         If httpReq IsNot Nothing Then
             httpReq.CookieContainer = cc
         End If

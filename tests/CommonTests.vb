@@ -38,6 +38,7 @@ Public Class CommonTests
         Assert.Equal(("alice", KEY, 60).ToString(), (back.desc, back.seed32(), back.period).ToString())
 
         Assert.False(NewCommon("otherdevice").ReadTokenSecure(0, back))
+        Assert.False(NewCommon("Renée").ReadTokenSecure(0, back))
     End Sub
 
     <Fact>

@@ -134,6 +134,8 @@ Public Class EnrolRulesTests
         Dim given As New NetworkCredential("carol", "pw", "corp")
         Assert.Equal("OK", LorviLin.Proxy.SetWebClientProxy(wc, "manual,127.0.0.1,3128,default,false", url, given, debug))
         Assert.Same(given, wc.Proxy.Credentials)
+        Assert.Equal("OK", LorviLin.Proxy.SetWebClientProxy(wc, "system", url, given, debug))
+        Assert.Same(given, wc.Proxy.Credentials)
 
         Assert.StartsWith("ERR Exception", LorviLin.Proxy.SetWebClientProxy(wc, "manual,127.0.0.1,port,default,false", url, Nothing, debug))
         Assert.StartsWith("ERR Exception", LorviLin.Proxy.SetWebClientProxy(wc, "manual,127.0.0.1,3128,default", url, Nothing, debug))

@@ -67,9 +67,44 @@ Public Class EnrolTests
                      Assert.Equal("Enter your passcode, Then Press Submit", eva.evmessage.Text)
                      Assert.False(eva.evuserid.Visible)
                      Assert.True(eva.evpasscode.Visible)
+                     SecEnrolClient.post = ""   ' a challenge that came without its round field
+                     Assert.Same(eva, Submit(eva, eva.evpasscode, "222333"))
+                     Assert.True(eva.evuserid.Visible)
+                     Submit(eva, eva.evuserid, "bob")
                      Submit(eva, eva.evpasscode, "222333")
                      AssertEnrolled("bob")
                  End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Sub LosingFocusDuringTheFirstRequestStillShowsTheForm()
+        Using server As EnrolServerProcess = StartServer(USERS)
+            OnUi(Sub()
+                     StartTray("AllowManual=False", "EnrolURL=" & server.URL).AddClicked(0, 0, False)
+                     Raise(View(), "OnDeactivate", EventArgs.Empty)
+                     Assert.True(WaitFor(Function() DirectCast(View(), EnrolViewAuth).evuserid.Visible))
+                 End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Sub AnEmptyReplyToTheSubmitLeavesTheViewOpen()
+        Using server As EnrolServerProcess = StartServer(USERS)
+            Dim empty As New Net.HttpListener()
+            empty.Prefixes.Add("http://127.0.0.1:" & FreePort() & "/")
+            empty.Start()
+            empty.BeginGetContext(Sub(ar) empty.EndGetContext(ar).Response.Close(), Nothing)
+            OnUi(Sub()
+                     Dim eva As EnrolViewAuth = DirectCast(Enrol("EnrolURL=" & server.URL), EnrolViewAuth)
+                     Dim gi As EnrolViewGetInfo = DirectCast(Submit(eva, eva.evuserid, "carol"), EnrolViewGetInfo)
+                     gi.evgiAnswer1.Text = "Oakwood"
+                     gi.evgiAnswer2.Text = "Rex"
+                     Ini.EnrolURL = empty.Prefixes(0)
+                     Click(gi.evgiSubmit)
+                     Assert.Same(gi, View())
+                 End Sub)
+            empty.Close()
         End Using
     End Sub
 

@@ -181,6 +181,13 @@ Module Helpers
         Assert.Contains(shown, {Totp(key), Totp(key, 1)})
     End Sub
 
+    Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        FreePort = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+    End Function
+
     ''' <summary>
     ''' Starts the stand-in enrolment server on a free loopback port with the given users and options.
     ''' </summary>
@@ -195,10 +202,7 @@ Module Helpers
         Dim p As Process
 
         Sub New(users As String, options As String())
-            Dim l As New TcpListener(IPAddress.Loopback, 0)
-            l.Start()
-            Port = CType(l.LocalEndpoint, IPEndPoint).Port
-            l.Stop()
+            Port = FreePort()
             Directory.CreateDirectory(SettingsDir)
             Dim usersfile As String = Path.Combine(SettingsDir, "users.txt")
             File.WriteAllText(usersfile, users)

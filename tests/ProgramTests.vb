@@ -23,6 +23,19 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
+    Sub AnOpenRequestFromAnotherThreadOpensTheTokenView()
+        Dim tray As App = Nothing
+        OnUi(Sub()
+                 tray = StartTray()
+                 Dim handle As IntPtr = tray.MainMenu.Handle   ' the menu now belongs to the UI thread
+             End Sub)
+        Dim pumped As Func(Of Exception) = QueueOnUi(Sub() WaitFor(Function() View() IsNot Nothing, 3000))
+        tray.IPC_OPEN()
+        Assert.Null(pumped())
+        OnUi(Sub() Assert.IsType(Of TokenView)(View()))
+    End Sub
+
+    <Fact>
     Sub LeftClickOpensAndClosesTheTokenViewRightClickIsIgnored()
         OnUi(Sub()
                  Dim tray As App = StartTray()
@@ -97,6 +110,13 @@ Public Class ProgramTests
                  Assert.Same(mv, View())
                  App.Env.ReadAllTokens()
                  Assert.Equal(0, App.Env.tokens)
+
+                 For i As Integer = 0 To SoftTokenCommon.SE_NUM_TOKENS - 1   ' a full store
+                     App.Env.WriteTokenSecure(i, CommonTests.Info("t" & i, KEY))
+                 Next
+                 mv.mvseed.Text = KEY
+                 Click(mv.mvok)
+                 Assert.Same(mv, View())
              End Sub)
     End Sub
 

@@ -181,6 +181,6 @@ Public Class ViewTests
         Assert.Equal((False, False, 0, 25, "Add").ToString(), (Ini.bAllowManual, Ini.bAllowSecEnrol, Ini.RollupSteps, Ini.RollupInterval, Ini.StrMenuAdd).ToString())
         Assert.Equal((12.0F, FontStyle.Bold Or FontStyle.Italic), (Ini.ffLabel.Size, Ini.ffLabel.Style))
         Assert.Equal(10.0F, Ini.ffTextBox.Size)
-        Assert.Null(Ini.ffTokenDesc)
+        Assert.Equal((10.0F, FontStyle.Bold), (Ini.ffTokenDesc.Size, Ini.ffTokenDesc.Style))
     End Sub
 End Class

@@ -122,7 +122,8 @@ Public Class Proxy
             End If
             If credentials IsNot Nothing Then
                 debug += "Proxy: Option: Using passed credentials" + vbNewLine
-                p.Credentials = credentials ' overrides cached and SetProxy
+                If wc IsNot Nothing AndAlso wc.Proxy IsNot Nothing Then wc.Proxy.Credentials = credentials ' overrides cached and SetProxy
+                If wr IsNot Nothing AndAlso wr.Proxy IsNot Nothing Then wr.Proxy.Credentials = credentials
             End If
 
             SetProxystatus = "OK"
