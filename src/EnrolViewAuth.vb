@@ -169,7 +169,7 @@ Public Class EnrolViewAuth
     SoftTokenCommon.Log("EVA: activated: end")
   End Sub
 
-  Private Sub EVA_deactivated(sender As Object, e As EventArgs) Handles MyBase.FormClosed
+  Private Sub EVA_closed(sender As Object, e As EventArgs) Handles MyBase.FormClosed
     SoftTokenCommon.Log("EVA: deactivated: begin")
     If bw IsNot Nothing Then bw = Nothing
     SoftTokenCommon.Log("EVA: deactivated: end")
@@ -192,13 +192,13 @@ Public Class EnrolViewAuth
 
     Else
       Dim url = Ini.TidyEnrolUrl()
-      Dim http As Boolean = url.StartsWith("http://")
-      Dim https As Boolean = url.StartsWith("https://")
+      Dim bHttp As Boolean = url.StartsWith("http://")
+      Dim bHttps As Boolean = url.StartsWith("https://")
 
       response = ""
-      If Not (http Or https) Then
+      If Not (bHttp Or bHttps) Then
         response = "RESULT:ERR Invalid URL (must begin with http:// or https://)"
-      ElseIf Not Ini.bAllowHTTP And http Then 'http
+      ElseIf Not Ini.bAllowHTTP And bHttp Then 'http
         response = "RESULT:ERR Http not allowed"
 
       Else
@@ -206,7 +206,7 @@ Public Class EnrolViewAuth
         ' may include cookie
         ' will end up with next step in prompting for userid/password/ passcode, or failing at this point, depending on soft token server config.
         SoftTokenCommon.Log("EVA: ThreadStart: HTTP GET /secenrol ...")
-        response = Global.SoftTokenTray.HTTP.HTTPGet(url, True)
+        response = HTTP.HTTPGet(url, True)
       End If
       ' Response should end up containing theftcode or error or ""
     End If

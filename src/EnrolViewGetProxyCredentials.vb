@@ -114,7 +114,7 @@ Public Class EnrolViewGetProxyCredentials
         SoftTokenCommon.Log("EVGPC: cancelclicked: end")
     End Sub
 
-    Private Sub evgu_okclicked(sender As Object, e As MouseEventArgs) Handles evgpcOk.Click
+    Private Sub evgpc_okclicked(sender As Object, e As MouseEventArgs) Handles evgpcOk.Click
         SoftTokenCommon.Log("evgpc: okclicked: begin")
         Dim username As String = evgpc_username.Text
         Dim password As String = evgpc_password.Text
@@ -144,12 +144,12 @@ Public Class EnrolViewGetProxyCredentials
         SoftTokenTray.SwitchView(f, Me.Left, Me.Top, False)
         SoftTokenCommon.Log("evgpc: okclicked: end")
     End Sub
-    Private Sub eva_keypressed(sender As Object, e As System.Windows.Forms.KeyPressEventArgs) Handles evgpc_password.KeyPress
+    Private Sub evgpc_keypressed(sender As Object, e As System.Windows.Forms.KeyPressEventArgs) Handles evgpc_password.KeyPress
         ' Enter in the password box acts as OK. The handler does not read its arguments, so
         ' Nothing is passed.
         If e.KeyChar = Chr(13) Then
             SoftTokenCommon.Log("EVGPC: keypressed: ENTER")
-            Call evgu_okclicked(Nothing, Nothing)
+            Call evgpc_okclicked(Nothing, Nothing)
         End If
     End Sub
 

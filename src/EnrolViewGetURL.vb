@@ -82,7 +82,7 @@ Public Class EnrolViewGetURL
         Log("EVGU: okclicked: end")
     End Sub
     '-----------------------------------------------------------------------------
-    Private Sub eva_keypressed(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles evguUrl.KeyPress
+    Private Sub evgu_keypressed(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles evguUrl.KeyPress
         ' Enter in the URL box acts as OK; the handler does not use its arguments, so Nothing is
         ' passed.
         If (e.KeyChar = Microsoft.VisualBasic.ChrW(13)) Then

@@ -34,9 +34,9 @@ Public Class SoftTokenCommon
     Private Shared DateTimeEpoch As New System.DateTime(1970, 1, 1)
     Private Shared base32err As Integer = 0
 
-    Public Sub New(ByVal [int] As SoftTokenCommonInterface)
+    Public Sub New(ByVal commonInterface As SoftTokenCommonInterface)
         Log("COMMON::New: begin")
-        STCI = [int]
+        STCI = commonInterface
         Dim i As Integer
         For i = 0 To SE_NUM_TOKENS - 1
             token(i) = Nothing
@@ -467,31 +467,31 @@ Public Class SoftTokenCommon
         Dim needle As String = ""
         Try
             needle = "otpauth://totp/"
-            Dim ooo As Integer = needle.Length
-            If needle.Equals(url.Substring(0, ooo)) = False Then
+            Dim needleLength As Integer = needle.Length
+            If needle.Equals(url.Substring(0, needleLength)) = False Then
                 Return "failed to match " + needle
             End If
 
-            Dim xxx As Integer = url.IndexOf("?")
-            If xxx = -1 Then
+            Dim position As Integer = url.IndexOf("?")
+            If position = -1 Then
                 Return "failed to find '?'"
             End If
-            Log("ParseAuthURL: found '?' at position " & xxx.ToString)
-            desc = url.Substring(ooo, xxx - ooo)
+            Log("ParseAuthURL: found '?' at position " & position.ToString)
+            desc = url.Substring(needleLength, position - needleLength)
             Log("ParseAuthURL: extracted desc: " & desc)
 
             needle = "?secret="
-            ooo = needle.Length
-            If needle.Equals(url.Substring(xxx, ooo)) = False Then
+            needleLength = needle.Length
+            If needle.Equals(url.Substring(position, needleLength)) = False Then
                 Return "failed to match " + needle
             End If
 
-            xxx = url.IndexOf("=")
-            If xxx = -1 Then
+            position = url.IndexOf("=")
+            If position = -1 Then
                 Return "failed to find '='"
             End If
-            Log("ParseAuthURL: found '=' at position " & xxx.ToString)
-            seed32 = url.Substring(xxx + 1)
+            Log("ParseAuthURL: found '=' at position " & position.ToString)
+            seed32 = url.Substring(position + 1)
             LogSensitive("ParseAuthURL: extracted seed:" & seed32)
 
         Catch ex As Exception
@@ -558,16 +558,16 @@ Public Class SoftTokenCommon
     Public Function GetKey() As Byte()
         Dim key(256 / 16 - 1) As Byte
         Dim i As Integer
-        Dim cpuid As UInt32 = STCI.GetDeviceId
-        If cpuid = 0 Then
+        Dim deviceid As UInt32 = STCI.GetDeviceId
+        If deviceid = 0 Then
             Log("COMMON:    GK: end: returning null ")
             Return Nothing
         End If
-        Dim psn As UInt32 = cpuid
+        Dim psn As UInt32 = deviceid
         While (psn And &H80000000) = 0
             psn = CLng(psn) * 2
         End While
-        psn = psn Xor cpuid
+        psn = psn Xor deviceid
         For i = 0 To (256 - 1)
             If i Mod 22 = 0 Then
                 Try

@@ -163,8 +163,8 @@ Public Class SoftTokenCommonInterfaceWindows
 	''' </summary>
 	Public Function GetManagementProperty(mclass As String, mproperty As String) As String
 		Dim value As String = ""
-		Dim misc As Management.ManagementClass = New Management.ManagementClass(mclass)
-		Dim instances As Management.ManagementObjectCollection = misc.GetInstances()
+		Dim wmiClass As Management.ManagementClass = New Management.ManagementClass(mclass)
+		Dim instances As Management.ManagementObjectCollection = wmiClass.GetInstances()
 		For Each instance As Management.ManagementObject In instances
 			If value.Length = 0 Then
 				Try
@@ -263,12 +263,12 @@ Public Class SoftTokenCommonInterfaceWindows
 	''' New Color(29) gives 30 entries, so valid indices are 0 to 29, and the arrays are Shared, so
 	''' every instance fills the same table.
 	''' </summary>
-	Public Shared colorForValue As Drawing.Color() = New Drawing.Color(29) {}
+	Public Shared countdownColor As Drawing.Color() = New Drawing.Color(29) {}
 	Public Sub initCountdownColor(index As Integer, r As Double, g As Double, b As Double) Implements SoftTokenCommonInterface.initCountdownColor
-		colorForValue(index) = Drawing.Color.FromArgb(255, SoftTokenCommon.ColorDoubleToByte(r), SoftTokenCommon.ColorDoubleToByte(g), SoftTokenCommon.ColorDoubleToByte(b))
+		countdownColor(index) = Drawing.Color.FromArgb(255, SoftTokenCommon.ColorDoubleToByte(r), SoftTokenCommon.ColorDoubleToByte(g), SoftTokenCommon.ColorDoubleToByte(b))
 	End Sub
-	Public Shared colorForValue2 As Drawing.Color() = New Drawing.Color(29) {}
+	Public Shared passcodeColor As Drawing.Color() = New Drawing.Color(29) {}
 	Public Sub initPasscodeColor(index As Integer, r As Double, g As Double, b As Double) Implements SoftTokenCommonInterface.initPasscodeColor
-		colorForValue2(index) = Drawing.Color.FromArgb(255, SoftTokenCommon.ColorDoubleToByte(r), SoftTokenCommon.ColorDoubleToByte(g), SoftTokenCommon.ColorDoubleToByte(b))
+		passcodeColor(index) = Drawing.Color.FromArgb(255, SoftTokenCommon.ColorDoubleToByte(r), SoftTokenCommon.ColorDoubleToByte(g), SoftTokenCommon.ColorDoubleToByte(b))
 	End Sub
 End Class

@@ -130,11 +130,11 @@ Public Class TokenView
             Log("TV: layoutcontrols: initializing countdown brushes...")
             For i As Integer = 0 To countdown_period - 1
                 Dim CountdownLevel = i
-                ' Halves the level for 60-second periods so colorForValue sees the same 0–29 range
+                ' Halves the level for 60-second periods so countdownColor sees the same 0–29 range
                 ' as for 30-second periods. For example, i = 59 gives 29.
                 If countdown_period = 60 Then CountdownLevel >>= 1
                 Log("TV: layoutcontrols: - countdown brush: " & i.ToString & " --> " & CountdownLevel.ToString)
-                CountdownBrush(i) = New SolidBrush(SoftTokenCommonInterfaceWindows.colorForValue(CountdownLevel))
+                CountdownBrush(i) = New SolidBrush(SoftTokenCommonInterfaceWindows.countdownColor(CountdownLevel))
             Next
             Log("TV: layoutcontrols: countdown brushes ok")
             For i As Integer = 0 To Env.tokens - 1
@@ -244,7 +244,7 @@ Public Class TokenView
                 tvpasscode(i).Text = Env.sPasscode(i)
                 ' Scales the colour level to a 30-step range. For 60-second periods it halves, so
                 ' 45 gives 22 (CInt rounds 22.5 to even).
-                tvpasscode(i).ForeColor = SoftTokenCommonInterfaceWindows.colorForValue2(CInt(CDbl(TimeRemaining) / (countdown_period / 30)))
+                tvpasscode(i).ForeColor = SoftTokenCommonInterfaceWindows.passcodeColor(CInt(CDbl(TimeRemaining) / (countdown_period / 30)))
             Next
             ' Repaints only the countdown bar area recorded by tv_paint; the labels repaint
             ' themselves when their text changes.
