@@ -47,8 +47,8 @@ Public Partial Class AddView
 	End Sub
 
 	Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keydata As Keys) As Boolean
-		' Tests the key code in WParam against 0x1B, Escape, which then acts exactly like Cancel.
-		If msg.WParam.ToInt32() = &H1b Then
+		' Escape, the key code in WParam, acts exactly like Cancel.
+		If msg.WParam.ToInt32() = Keys.Escape Then
 			'Esc Pressed
 			SoftTokenCommon.Log("AV: ProcessCmdKey: Escape pressed")
 			av_cancelclicked(Nothing, Nothing)

@@ -5,10 +5,10 @@ Imports System.Windows.Forms
 
 Public Class ConfigView
     ''' <summary>
-    ''' Room for 64 rows (indexes 0 to 63), indexed by token number.
+    ''' Room for SE_NUM_TOKENS rows, indexed by token number.
     ''' </summary>
-    Public cvdesc(63) As TextBox
-    Public cvdelete(63) As CheckBox
+    Public cvdesc(SE_NUM_TOKENS - 1) As TextBox
+    Public cvdelete(SE_NUM_TOKENS - 1) As CheckBox
     Public WithEvents cvtrash As CButtonLib.CButton
     Public WithEvents cvhome As CButtonLib.CButton
     Public WithEvents cvadd As CButtonLib.CButton
@@ -165,8 +165,8 @@ Public Class ConfigView
     End Sub
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keydata As Keys) As Boolean
-        ' 27 is the Escape key; it leaves without saving descriptions.
-        If msg.WParam.ToInt32 = 27 Then
+        ' Escape leaves without saving descriptions.
+        If msg.WParam.ToInt32 = Keys.Escape Then
             Log("CV: ProcessCmdKey: Escape pressed")
             Dim tmp As Form = New TokenView
             SoftTokenTray.SwitchView(tmp, Me.Left, Me.Top, False)

@@ -153,7 +153,7 @@ Public Class EnrolViewAuth
 
   Private Sub EVA_KeyPressed(ByVal sender As Object, ByVal e As KeyPressEventArgs) Handles evpasscode.KeyPress, evpassword.KeyPress, evuserid.KeyPress
     ' Enter in any of the three boxes submits.
-    If e.KeyChar = CChar(ChrW(13)) Then
+    If e.KeyChar = ControlChars.Cr Then
       SoftTokenCommon.Log("EVA: keypressed: ENTER")
       EVA_submitclicked(Nothing, Nothing)
     End If

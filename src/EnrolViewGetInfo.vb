@@ -304,9 +304,8 @@ initdropdowns:
     ''' <remarks></remarks>
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keydata As Keys) As Boolean
 
-        ' 0x1B is the Escape virtual-key code. Escape is only logged and is not handed to the base
-        ' handler.
-        If msg.WParam.ToInt32() = &H1B Then
+        ' Escape is only logged and is not handed to the base handler.
+        If msg.WParam.ToInt32() = Keys.Escape Then
             '
             '* [esc] closes the application
             Log("EVGI: ProcessCmdKey: Escape pressed")
@@ -482,7 +481,7 @@ initdropdowns:
         ' Enter in this box does nothing here.
         If Not SecEnrolClient.bENROL Then
             If CheckPIN() Then
-                If e.KeyChar = Chr(13) Then
+                If e.KeyChar = ControlChars.Cr Then
                     Log("EVGI: keypressed: ENTER")
                     ' The handler does not read sender or e, so Nothing is passed for both.
                     evgi_submitclicked(Nothing, Nothing)

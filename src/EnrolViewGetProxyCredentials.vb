@@ -147,7 +147,7 @@ Public Class EnrolViewGetProxyCredentials
     Private Sub evgpc_keypressed(sender As Object, e As System.Windows.Forms.KeyPressEventArgs) Handles evgpc_password.KeyPress
         ' Enter in the password box acts as OK. The handler does not read its arguments, so
         ' Nothing is passed.
-        If e.KeyChar = Chr(13) Then
+        If e.KeyChar = ControlChars.Cr Then
             SoftTokenCommon.Log("EVGPC: keypressed: ENTER")
             Call evgpc_okclicked(Nothing, Nothing)
         End If

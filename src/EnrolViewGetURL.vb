@@ -85,7 +85,7 @@ Public Class EnrolViewGetURL
     Private Sub evgu_keypressed(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles evguUrl.KeyPress
         ' Enter in the URL box acts as OK; the handler does not use its arguments, so Nothing is
         ' passed.
-        If (e.KeyChar = Microsoft.VisualBasic.ChrW(13)) Then
+        If (e.KeyChar = ControlChars.Cr) Then
             Log("EVGU: keypressed: ENTER")
             evgu_okclicked(Nothing, Nothing)
         End If

@@ -30,9 +30,9 @@ Public Class TokenView
         End Sub
     End Class
 
-    Public tvdesc(63) As Label
-    Public tvpasscode(63) As Label
-    Public tvcopy(63) As CButtonLib.CButton
+    Public tvdesc(SE_NUM_TOKENS - 1) As Label
+    Public tvpasscode(SE_NUM_TOKENS - 1) As Label
+    Public tvcopy(SE_NUM_TOKENS - 1) As CButtonLib.CButton
     Public WithEvents tvedit As CButtonLib.CButton
     Public WithEvents tvhelp As CButtonLib.CButton
     Public WithEvents tvadd As CButtonLib.CButton
@@ -193,8 +193,8 @@ Public Class TokenView
             app.PositionToolbarButtonCenter(tvhelp, Me)
             app.PositionToolbarButtonRight(tvadd, Me)
             Buttons.SetToolbarButtonEnabledState(tvedit, Env.tokens > 0)
-            ' Adding is disabled at 64 tokens because the per-token arrays hold indices 0 to 63.
-            Buttons.SetToolbarButtonEnabledState(tvadd, Env.tokens < 64)
+            ' Adding is disabled at SE_NUM_TOKENS tokens, the size of the per-token arrays.
+            Buttons.SetToolbarButtonEnabledState(tvadd, Env.tokens < SE_NUM_TOKENS)
             Me.Focus()
             If tvscroll IsNot Nothing Then tvscroll.Focus()
             Log("TV: layoutcontrols: end")
