@@ -31,7 +31,6 @@ Public Class ConfigView
 
     Public Sub layoutcontrols()
         Log("CV: layoutcontrols: begin")
-        Dim itokenadd As Integer = SoftTokenTray.TB
         Dim iDesiredWidth As Integer = Me.Width
         If (SoftTokenTray.Env.tokens < 2) Then
             ' a little vertical room for `Add' button.
@@ -89,11 +88,10 @@ Public Class ConfigView
     End Sub
 
     Private Sub cv_mousewheel(ByVal sender As Object, ByVal e As MouseEventArgs)
-        Dim parent As Panel = Me.cvscroll
         ' The panel's OnMouseWheel is protected, so reflection is used to forward wheel events
         ' from the form and scroll the panel. This handler is only attached once cvscroll exists.
-        Dim mi As System.Reflection.MethodInfo = parent.GetType.GetMethod("OnMouseWheel", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic)
-        mi.Invoke(parent, New Object() {e})
+        Dim mi As System.Reflection.MethodInfo = cvscroll.GetType.GetMethod("OnMouseWheel", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic)
+        mi.Invoke(cvscroll, New Object() {e})
     End Sub
 
     Private Sub cv_homeclicked(ByVal sender As Object, ByVal e As MouseEventArgs) Handles cvhome.Click

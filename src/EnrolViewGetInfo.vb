@@ -52,11 +52,11 @@ Public Class EnrolViewGetInfo
         evgiQuestions1.Tag = "1"
         evgiQuestions2.Tag = "2"
         evgiQuestions3.Tag = "3"
-        ' New Integer starts at 0. These count list positions while the stored questions are
-        ' searched for, and then become the starting dropdown indices.
-        Dim index1 As New Integer
-        Dim index2 As New Integer
-        Dim index3 As New Integer
+        ' These count list positions while the stored questions are searched for, and then become
+        ' the starting dropdown indices.
+        Dim index1 As Integer = 0
+        Dim index2 As Integer = 0
+        Dim index3 As Integer = 0
 
         'three conditions that can lead to running through the form:
         '1 - FIRST TIME run through registration
@@ -203,7 +203,7 @@ initdropdowns:
         evgiAnswer2.Visible = SecEnrolClient.bENROL
 
         '
-        Dim verticalOffset As String = SoftTokenTray.TB
+        Dim verticalOffset As Integer = SoftTokenTray.TB
         '
         '* PIN create/enter (PIN)
         If SecEnrolClient.bUSERCREATEPIN Then
@@ -340,8 +340,7 @@ initdropdowns:
         Dim pin_cUpperCase As Integer = 0
         Dim pin_cLowerCase As Integer = 0
         ' Char.IsUpper and Char.IsLower also accept non-ASCII letters.
-        Dim ss As Char() = s.ToCharArray
-        For Each c As Char In ss
+        For Each c As Char In s
             If Char.IsUpper(c) Then
                 pin_cUpperCase += 1
             ElseIf Char.IsLower(c) Then
@@ -390,7 +389,7 @@ initdropdowns:
                 Log("pin.raising sequence found")
                 ' The PIN is rejected only if every neighbouring pair rises by one. With length 6,
                 ' "123456" gives 5 and is rejected, while "123457" gives 4 and passes.
-                ct = CType(ct + 1, Int16)
+                ct += 1
             End If
         Next
 
@@ -416,7 +415,7 @@ initdropdowns:
             '* min/max digit/cases but I fear that the clarity wins anyway.
             If Asc(pin1) = Asc(pin2) + 1 Then
                 Log("pin.falling sequence found")
-                ct = CType(ct + 1, Int16)
+                ct += 1
             End If
         Next
 
@@ -437,7 +436,7 @@ initdropdowns:
             Log("pin.checking position " + i.ToString + " and " + (i + 1).ToString + " for the same")
             If Asc(pin1) = Asc(pin2) Then
                 Log("pin.same sequence found")
-                ct = CType(ct + 1, Int16)
+                ct += 1
             End If
         Next
 

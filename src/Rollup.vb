@@ -30,7 +30,6 @@ Public Class Rollup
 	''' reports Bottom.
 	''' </summary>
 	Public Shared Function getTaskBarPosition() As TaskBarPosition
-		Dim workingarea As Rectangle = Screen.PrimaryScreen.WorkingArea
 		Dim interSectArea As Rectangle = Rectangle.Intersect(Screen.PrimaryScreen.WorkingArea, Screen.PrimaryScreen.Bounds)
 		Dim taskBarPosition As TaskBarPosition
 

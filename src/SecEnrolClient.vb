@@ -101,12 +101,11 @@ Public Class SecEnrolClient
     ''' value of "a b&amp;c" becomes "a+b%26c". Adding a name twice appends a second pair.
     ''' </summary>
     Public Shared Sub AddToPOST(ByVal name As String, ByVal value As String)
-        Dim encodedName As String = name
         Dim encodedValue As String = HttpUtility.UrlEncode(value)
         If post.Length = 0 Then
-            post = encodedName & "=" & encodedValue
+            post = name & "=" & encodedValue
         Else
-            post = post & "&" & encodedName & "=" & encodedValue
+            post = post & "&" & name & "=" & encodedValue
         End If
     End Sub
 
@@ -141,8 +140,7 @@ Public Class SecEnrolClient
     ''' stays, so the field appears twice.
     ''' </summary>
     Public Shared Function MakeChallengeResponsePOST(ByVal passcode As String) As String
-        Dim post_put As String = post
-        If post_put Is Nothing OrElse post_put.Length = 0 Then
+        If post Is Nothing OrElse post.Length = 0 Then
             Return "ERR Expecting POST data"
         End If
 
@@ -312,7 +310,6 @@ Public Class SecEnrolClient
                     Return ErrParse
                 End If
             Case "INPUT"
-                Dim x As String = a(1)
                 Return ErrParse
             Case Else
                 Return ErrParse
@@ -354,9 +351,7 @@ Public Class SecEnrolClient
                 End If
 
             Case "PROMPT"
-                Dim kvp() As String = a
-
-                PROMPT = kvp(1)
+                PROMPT = a(1)
                 ' With bPASSCODE False, the prompt names the configured submit button instead of
                 ' Login.
                 If bPASSCODE = False Then

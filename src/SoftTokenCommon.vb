@@ -446,7 +446,7 @@ Public Class SoftTokenCommon
         Next
         For i = 0 To (4 - 1)
             For j = 0 To (6 - 1)
-                Dim k As UInt32 = CType(seed(j), UInt32)
+                Dim k As UInt32 = seed(j)
                 c(i) = c(i) Xor (k << j * 5)
             Next j
         Next i

@@ -134,11 +134,11 @@ Public Class SoftTokenTray
 
 
     ''' <summary>
-    ''' Returns the product key as Object, or Nothing when SOFTWARE is missing, when a key is absent
+    ''' Returns the product key, or Nothing when SOFTWARE is missing, when a key is absent
     ''' and write is False, when creation fails, or on an exception. The parent keys are closed
     ''' here; the returned key is left open for the caller to close.
     ''' </summary>
-    Public Shared Function OpenProductKey(root As RegistryKey, write As Boolean) As Object
+    Public Shared Function OpenProductKey(root As RegistryKey, write As Boolean) As RegistryKey
         Dim software As RegistryKey = Nothing
         Dim company As RegistryKey = Nothing
         Dim product As RegistryKey = Nothing
@@ -555,7 +555,7 @@ _done:
 
             e.Graphics.DrawImage(Logo, 0, 0, 260, 34)
             ' The bar fills the bottom 34 pixels, where the toolbar buttons sit.
-            e.Graphics.DrawImage(BlueBar, 0, f.Height - 34 - 0, 260, BlueBar.Height)
+            e.Graphics.DrawImage(BlueBar, 0, f.Height - 34, 260, BlueBar.Height)
 
         End If
 

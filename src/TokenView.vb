@@ -244,7 +244,7 @@ Public Class TokenView
                 tvpasscode(i).Text = Env.sPasscode(i)
                 ' Scales the colour level to a 30-step range. For 60-second periods it halves, so
                 ' 45 gives 22 (CInt rounds 22.5 to even).
-                tvpasscode(i).ForeColor = SoftTokenCommonInterfaceWindows.passcodeColor(CInt(CDbl(TimeRemaining) / (countdown_period / 30)))
+                tvpasscode(i).ForeColor = SoftTokenCommonInterfaceWindows.passcodeColor(CInt(TimeRemaining / (countdown_period / 30)))
             Next
             ' Repaints only the countdown bar area recorded by tv_paint; the labels repaint
             ' themselves when their text changes.
@@ -260,26 +260,25 @@ Public Class TokenView
         Dim g As Graphics = pea.Graphics
         SharedPaint(sender, pea)
         If Env.tokens <> 0 Then
-            Dim ch As Integer = CDH
             ' This division is exact because layoutcontrols padded CDH to a multiple of
             ' countdown_period - 1.
-            Dim p As Integer = CInt(CDbl(ch) / CDbl(countdown_period - 1))
+            Dim p As Integer = CInt(CDH / (countdown_period - 1))
             Dim cx As Integer = SB
             Dim cw As Integer = 12
             Dim cr As Integer = 4
             ' The extra pixel in each direction covers the right and bottom edges of the rounded
             ' path.
-            invalidaterect = New Rectangle(cx, TB, cw + 1, ch + 1)
+            invalidaterect = New Rectangle(cx, TB, cw + 1, CDH + 1)
             Dim cdr As Rectangle
             ' The first second draws a full coloured bar and the last second a full white one. In
             ' between, the white top is TimeRemaining × p and the coloured bottom is the rest. For
             ' example, with p = 7 and r = 10, the top is 70 and the bottom 133.
             Select Case TimeRemaining
                 Case 0
-                    cdr = New Rectangle(cx, TB, cw, ch)
+                    cdr = New Rectangle(cx, TB, cw, CDH)
                     DrawFilledPath(g, RoundedRects.Full(cdr, cr), CountdownBrush(TimeRemaining))
                 Case countdown_period - 1
-                    cdr = New Rectangle(cx, TB, cw, ch)
+                    cdr = New Rectangle(cx, TB, cw, CDH)
                     DrawFilledPath(g, RoundedRects.Full(cdr, cr), WhiteBrush)
                 Case Else
                     cdr = New Rectangle(cx, TB, cw, TimeRemaining * p)
