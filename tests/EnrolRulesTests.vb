@@ -60,7 +60,8 @@ Public Class EnrolRulesTests
         SecEnrolClient.QUESTION3 = Nothing
         Assert.Null(SecEnrolClient.MakeGetInfoResponsePOST())
         Dim fields As String() = SecEnrolClient.post.Split("&"c)
-        Assert.Contains(fields(3), {"CHECKCODE=" & Totp(ProgramTests.KEY), "CHECKCODE=" & Totp(ProgramTests.KEY, 1)})
+        Assert.StartsWith("CHECKCODE=", fields(3))
+        AssertPasscode(ProgramTests.KEY, fields(3).Substring("CHECKCODE=".Length))
         Assert.Equal({"PIN=Ab3x9k", "question1=q1", "answer1=a1", "question2=q2", "answer2=a2"}, fields.Skip(4))
     End Sub
 

@@ -175,10 +175,11 @@ Module Helpers
     End Function
 
     ''' <summary>
-    ''' The passcode the token view shows is the RFC value now, or a step ago when the step turned.
+    ''' The passcode the token view shows is the RFC value now, a step ago when the step turned, or
+    ''' the next step's in the half second before it turns, as the program rounds the seconds.
     ''' </summary>
     Sub AssertPasscode(key As String, shown As String)
-        Assert.Contains(shown, {Totp(key), Totp(key, 1)})
+        Assert.Contains(shown, {Totp(key), Totp(key, 1), Totp(key, -1)})
     End Sub
 
     Function FreePort() As Integer
