@@ -620,7 +620,7 @@ initdropdowns:
                                                    Nothing, Nothing, Nothing, _
                                                    -1, -1, -1)
                 End If
-                SoftTokenTray.SwitchView(newview, Me.Left, Me.Right, False)
+                SoftTokenTray.SwitchView(newview, Me.Left, Me.Top, False)
                 Exit Sub
             End If
             '
@@ -653,7 +653,7 @@ initdropdowns:
                 ans2 = IIf(ans2.Length < 3, Nothing, ans2)
                 ans3 = IIf(ans3.Length < 3, Nothing, ans3)
                 newview = New EnrolViewGetInfo(msg1, pin, ans1, ans2, ans3, index1, index2, index3)
-                SoftTokenTray.SwitchView(newview, Me.Left, Me.Right, False)
+                SoftTokenTray.SwitchView(newview, Me.Left, Me.Top, False)
                 Exit Sub
             End If
             '
@@ -667,7 +667,7 @@ initdropdowns:
                 ans2 = IIf(ans2.Length > 13, Nothing, ans2)
                 ans3 = IIf(ans3.Length > 13, Nothing, ans3)
                 newview = New EnrolViewGetInfo(msg2, pin, ans1, ans2, ans3, index1, index2, index3)
-                SoftTokenTray.SwitchView(newview, Me.Left, Me.Right, False)
+                SoftTokenTray.SwitchView(newview, Me.Left, Me.Top, False)
                 Exit Sub
             End If
         End If

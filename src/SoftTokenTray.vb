@@ -445,7 +445,7 @@ _done:
             x = wa.Width - 5 - f.Width
             y = wa.Height - 10 - f.Height
 
-            Select Case Rollup.GetTaskBarPosition()
+            Select Case Rollup.getTaskBarPosition()
                 Case Rollup.TaskBarPosition.Top
                     f.Left = x
                     f.Top = wa.Top
