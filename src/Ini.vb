@@ -8,7 +8,6 @@ Public Class Ini
     Public Shared EnrolURL As String
     Public Shared bAllowManual As Boolean
     Public Shared bAllowSecEnrol As Boolean
-    Public Shared bLostFocusClose As Boolean
     Public Shared bSingleClickOpen As Boolean
     Public Shared bSingleClickClose As Boolean
     Public Shared bCloseWhenFocusLost As Boolean
@@ -66,7 +65,6 @@ Public Class Ini
         bDebug = False
         bAllowManual = False
         bAllowSecEnrol = True
-        bLostFocusClose = False
         bSingleClickOpen = True
         bSingleClickClose = True
         bCloseWhenFocusLost = False
